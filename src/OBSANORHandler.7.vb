@@ -84,6 +84,17 @@ Partial Public Class OBSANORHandler
     End Sub
 #End Region
 
+    ''' <summary>
+    ''' The dt_test alternate key of a result. A Structure, so an unset key compares field by field.
+    ''' </summary>
+    Private Structure TestAlternateKey
+        Public sample_id As Integer
+        Public analytic_method As String
+        Public analysis_date As Date
+        Public fraction As String
+        Public test_type As String
+    End Structure
+
     Private groupingKey As TestAlternateKey
     Private _test_id As Integer
     ''' <summary>
@@ -138,6 +149,17 @@ Partial Public Class OBSANORHandler
         End If
 
         Return _test_id
+    End Function
+
+    ''' <summary>
+    ''' Returns the sample_id of the target dataset's dt_sample row whose sys_sample_code is this row's
+    ''' sys_sample_code (its geo_sample_code where the section has none), or -1 when none matches.
+    ''' </summary>
+    Public Function GetSampleId(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Integer
+        Dim codeColumn As String = If(eddRow.Table.Columns.Contains("sys_sample_code"), "sys_sample_code", "geo_sample_code")
+        Dim samples As DataRow() = targetRow.Table.DataSet.Tables("dt_sample").Select(String.Format("sys_sample_code = '{0}'", eddRow(codeColumn).ToString.Replace("'", "''")))
+        If samples.Length = 0 Then Return -1
+        Return CInt(samples(0)("sample_id"))
     End Function
 
 #Region "Populate Child Tables"
