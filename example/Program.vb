@@ -1,0 +1,51 @@
+' The start: a console program that does the host's part for the handler, and no more.
+Imports EarthSoft.Common.Data
+Imports EarthSoft.EDP
+
+''' <summary>The format and package opened as the host opens them, with a new handler wired to them.</summary>
+Public Class Host
+    Public ReadOnly Format As EddFormatDefinition
+    Public ReadOnly Handler As New OBSANORHandler With {.Err = New EddError()}
+
+    Public Sub New(ByVal connection As Connection)
+        Format = New EddFormatDefinition(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OBSANOR.xsd"), New EddPackage(connection))
+        Handler.AddDataHandlers(Format)
+    End Sub
+
+    ''' <summary>The connection of the settings; Nothing where OBSANOR_CONNECTION is set empty.</summary>
+    Public Shared Function Connect() As Connection
+        Dim settings As String = If(Environment.GetEnvironmentVariable("OBSANOR_CONNECTION"), "Host=localhost;Username=obsanor;Password=obsanor;Database=obsanor")
+        If settings.Length = 0 Then Return Nothing
+        Return New Connection(settings, CInt(If(Environment.GetEnvironmentVariable("OBSANOR_FACILITY_ID"), "1")))
+    End Function
+
+    ''' <summary>A line for each error of each cell and row: section, row number, column (* for the row), message.</summary>
+    Public Function Errors() As List(Of String)
+        Dim lines As New List(Of String)
+        For Each table As DataTable In Format.Tables
+            For Each row As DataRow In table.Rows
+                Dim texts = table.Columns.Cast(Of DataColumn).Select(Function(c) New KeyValuePair(Of String, String)(c.ColumnName, row.GetColumnError(c))).
+                    Append(New KeyValuePair(Of String, String)("*", row.RowError))
+                For Each cell In texts.Where(Function(t) t.Value.Length > 0)
+                    lines.AddRange(cell.Value.Split(CChar(vbLf)).Select(Function(m) String.Join(vbTab, table.TableName, table.Rows.IndexOf(row) + 1, cell.Key, m)))
+                Next
+            Next
+        Next
+        Return lines
+    End Function
+End Class
+
+Public Module Program
+    Public Function Main(ByVal args() As String) As Integer
+        Dim host As New Host(Host.Connect())
+        Select Case If(args.Length > 1, args(0), "")
+            Case "check"
+                host.Format.LoadFolder(args(1))
+                host.Errors().ForEach(AddressOf Console.WriteLine)
+            Case Else
+                Console.Error.WriteLine("usage: check <folder>")
+                Return 2
+        End Select
+        Return 0
+    End Function
+End Module
