@@ -42,10 +42,25 @@ Public Module Program
             Case "check"
                 host.Format.LoadFolder(args(1))
                 host.Errors().ForEach(AddressOf Console.WriteLine)
+            Case "presample"
+                Console.WriteLine(host.Handler.PopulatePreSamplingEdd(host.Format, host.Format.Package, args(2), args(1)))
+                For Each table As DataTable In host.Format.Tables
+                    If table.Rows.Count > 0 Then Print(table)
+                Next
             Case Else
-                Console.Error.WriteLine("usage: check <folder>")
+                Console.Error.WriteLine("usage: check <folder> | presample field|lab <task>")
                 Return 2
         End Select
         Return 0
     End Function
+
+    ''' <summary>A section as its EDD file, after a line with the file's name: the format's columns, tab-delimited.</summary>
+    Private Sub Print(ByVal table As DataTable)
+        Dim columns = table.Columns.OfType(Of EddColumn)()
+        Console.WriteLine(table.TableName & ".txt")
+        Console.WriteLine(String.Join(vbTab, columns.Select(Function(c) c.ColumnName)))
+        For Each row As DataRow In table.Rows
+            Console.WriteLine(String.Join(vbTab, columns.Select(Function(c) row(c))))
+        Next
+    End Sub
 End Module
