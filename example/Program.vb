@@ -19,6 +19,13 @@ Public Class Host
         Return New Connection(settings, CInt(If(Environment.GetEnvironmentVariable("OBSANOR_FACILITY_ID"), "1")))
     End Function
 
+    ''' <summary>Shows the section in the grid, edits a cell of the row (from 1; an empty value is null) and returns the row.</summary>
+    Public Function Edit(ByVal section As String, ByVal row As Integer, ByVal column As String, ByVal value As String) As GridRow
+        Dim grid As New Grid(Format.Tables(section), Handler)
+        grid.Edit(grid.Rows(row - 1).Cells(column), If(value.Length = 0, DBNull.Value, CObj(value)))
+        Return grid.Rows(row - 1)
+    End Function
+
     ''' <summary>A line for each error of each cell and row: section, row number, column (* for the row), message.</summary>
     Public Function Errors() As List(Of String)
         Dim lines As New List(Of String)
@@ -47,8 +54,21 @@ Public Module Program
                 For Each table As DataTable In host.Format.Tables
                     If table.Rows.Count > 0 Then Print(table)
                 Next
+            Case "edit"
+                host.Format.LoadFolder(args(1))
+                For Each cell As GridCell In host.Edit(args(2), CInt(args(3)), args(4), args(5)).Cells.Values
+                    If cell.Text.Length + cell.ErrorText.Length > 0 Then Console.WriteLine(String.Join(vbTab, cell.Column.Key, cell.Text, cell.ErrorText))
+                Next
+            Case "attach"
+                host.Format.LoadFolder(args(1))
+                Dim grid As New Grid(host.Format.Tables("Files_v1"), host.Handler)
+                Dim row As GridRow = grid.Rows(CInt(args(2)) - 1)
+                grid.ClickCellButton(row.Cells("file_name"))
+                For Each column As String In {"file_name", "file_type", "file_date", "content"}
+                    Console.WriteLine(column & vbTab & row.Cells(column).Value.ToString())
+                Next
             Case Else
-                Console.Error.WriteLine("usage: check <folder> | presample field|lab <task>")
+                Console.Error.WriteLine("usage: check <folder> | presample field|lab <task> | edit <folder> <section> <row> <column> <value> | attach <folder> <row>")
                 Return 2
         End Select
         Return 0
