@@ -26,6 +26,28 @@ Public Class Host
         Return grid.Rows(row - 1)
     End Function
 
+    ''' <summary>
+    ''' The create step: calls the handler's function by name on each data row of the section, with a
+    ''' new row of the table (where the function takes two) in a target dataset that also holds the
+    ''' facility's dt_sample and dt_test and the rt_analyte_detail of the database.
+    ''' </summary>
+    Public Function CallFunction(ByVal section As String, ByVal name As String, ByVal table As String) As List(Of (Result As Object, Target As DataRow))
+        Dim connection As Connection = Format.Package.Connection
+        Dim target As New DataSet
+        connection.Fill(target, "dt_sample", New SafeSqlString("select * from dt_sample where facility_id = @p0"), connection.FacilityId)
+        connection.Fill(target, "dt_test", New SafeSqlString("select * from dt_test where facility_id = @p0"), connection.FacilityId)
+        connection.Fill(target, "rt_analyte_detail", New SafeSqlString("select * from rt_analyte_detail"))
+        If table IsNot Nothing AndAlso Not target.Tables.Contains(table) Then connection.Fill(target, table, New SafeSqlString("select * from " & table & " limit 0"))
+        Dim method As Reflection.MethodInfo = Handler.GetType().GetMethod(name)
+        Dim results As New List(Of (Result As Object, Target As DataRow))
+        For Each row As DataRow In Format.Tables(section).Rows
+            If Format.IsCommentRow(row) Then Continue For
+            Dim targetRow As DataRow = If(method.GetParameters().Length = 2, target.Tables(table).NewRow(), Nothing)
+            results.Add((method.Invoke(Handler, If(targetRow Is Nothing, New Object() {row}, New Object() {row, targetRow})), targetRow))
+        Next
+        Return results
+    End Function
+
     ''' <summary>A line for each error of each cell and row: section, row number, column (* for the row), message.</summary>
     Public Function Errors() As List(Of String)
         Dim lines As New List(Of String)
@@ -67,8 +89,15 @@ Public Module Program
                 For Each column As String In {"file_name", "file_type", "file_date", "content"}
                     Console.WriteLine(column & vbTab & row.Cells(column).Value.ToString())
                 Next
+            Case "call"
+                host.Format.LoadFolder(args(1))
+                For Each called In host.CallFunction(args(2), args(3), If(args.Length > 4, args(4), Nothing))
+                    Dim given = If(called.Target Is Nothing, {}, called.Target.Table.Columns.Cast(Of DataColumn).
+                        Where(Function(c) Not called.Target.IsNull(c)).Select(Function(c) c.ColumnName & "=" & called.Target(c).ToString()))
+                    Console.WriteLine(String.Join(vbTab, {called.Result.ToString()}.Concat(given)))
+                Next
             Case Else
-                Console.Error.WriteLine("usage: check <folder> | presample field|lab <task> | edit <folder> <section> <row> <column> <value> | attach <folder> <row>")
+                Console.Error.WriteLine("usage: check <folder> | presample field|lab <task> | edit <folder> <section> <row> <column> <value> | attach <folder> <row> | call <folder> <section> <function> [table]")
                 Return 2
         End Select
         Return 0

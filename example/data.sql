@@ -15,3 +15,5 @@ insert into rt_mth_anl_group values ('VOC', 'LAB'), ('PARAM', 'FIELD');
 insert into rt_mth_anl_group_member values ('VOC', '71-43-2'), ('PARAM', 'PH');
 insert into rt_analyte values ('71-43-2', 'Benzene'), ('PH', 'pH');
 insert into dt_planned_test values (1, 1, 1, 'VOC'), (1, 1, null, 'PARAM');
+-- The test of the example's result, for the create step.
+insert into dt_test values (1, 1, 1, 'SW8260', '2025-12-31 09:00', 'T', 'INITIAL');

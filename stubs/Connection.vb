@@ -27,18 +27,24 @@ Namespace EarthSoft.Common.Data
         ''' <summary>The first field of the first row; Nothing when there is no row.</summary>
         Public Function ExecuteScalar(ByVal sql As String, ByVal ParamArray values() As Object) As Object
             Using connection As New NpgsqlConnection(_connectionString), command As New NpgsqlCommand(sql, connection)
-                For i As Integer = 0 To values.Length - 1
-                    command.Parameters.AddWithValue("p" & i, values(i))
-                Next
+                AddParameters(command, values)
                 connection.Open()
                 Return command.ExecuteScalar()
             End Using
         End Function
 
-        Public Sub Fill(ByVal dataSet As DataSet, ByVal tableName As String, ByVal sql As SafeSqlString)
+        ''' <summary>Fills the table of the DataSet with the rows of the query; its values are @p0, @p1 and so on.</summary>
+        Public Sub Fill(ByVal dataSet As DataSet, ByVal tableName As String, ByVal sql As SafeSqlString, ByVal ParamArray values() As Object)
             Using adapter As New NpgsqlDataAdapter(sql.ToString(), _connectionString)
+                AddParameters(adapter.SelectCommand, values)
                 adapter.Fill(dataSet, tableName)
             End Using
+        End Sub
+
+        Private Shared Sub AddParameters(ByVal command As NpgsqlCommand, ByVal values() As Object)
+            For i As Integer = 0 To values.Length - 1
+                command.Parameters.AddWithValue("p" & i, values(i))
+            Next
         End Sub
     End Class
 

@@ -20,3 +20,6 @@ insert into rt_mth_anl_group values ('VOC', 'LAB'), ('FLD', 'Field parameters');
 insert into rt_mth_anl_group_member values ('VOC', '71-43-2'), ('FLD', 'PH');
 insert into rt_analyte values ('71-43-2', 'Benzene'), ('PH', 'pH');
 insert into dt_planned_test values (1, 101, 1, 'VOC'), (1, 101, 2, 'FLD'), (1, 102, 1, 'VOC'), (1, 103, 2, 'FLD');
+-- Tests of sample S1 for the create step: a lab test, and a field test under each analytic method.
+insert into dt_test values (1, 10, 1, 'SW8260', '2026-01-03 08:00', 'T', 'INITIAL'), (1, 11, 1, 'FIELD METER', '2026-01-03 09:00', 'N', 'INITIAL'),
+    (1, 12, 1, 'FIELD MEASURE', '2026-01-03 09:00', 'N', 'INITIAL');

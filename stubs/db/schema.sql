@@ -35,3 +35,8 @@ create table rt_analyte_detail (cas_rn text, analyte_type text, remark text, cus
 create table st_config (config_section text, config_key text, object_type text, object_value text, string_value text);
 create view user_tables as
     select upper(table_name::text) as table_name from information_schema.tables where table_schema = current_schema();
+
+-- Target tables of the create step's value mappings.
+create table dt_result (facility_id int, test_id int, cas_rn text, result_text text, result_numeric numeric);
+create table dt_equipment (facility_id int, equipment_code text, equip_size text, remark text);
+create table dt_atterberg (facility_id int, sample_id int, liquid_limit text, plastic_limit text);
