@@ -53,10 +53,9 @@ Public Class Host
         Dim lines As New List(Of String)
         For Each table As DataTable In Format.Tables
             For Each row As DataRow In table.Rows
-                Dim texts = table.Columns.Cast(Of DataColumn).Select(Function(c) New KeyValuePair(Of String, String)(c.ColumnName, row.GetColumnError(c))).
-                    Append(New KeyValuePair(Of String, String)("*", row.RowError))
-                For Each cell In texts.Where(Function(t) t.Value.Length > 0)
-                    lines.AddRange(cell.Value.Split(CChar(vbLf)).Select(Function(m) String.Join(vbTab, table.TableName, table.Rows.IndexOf(row) + 1, cell.Key, m)))
+                Dim cells = table.Columns.Cast(Of DataColumn).Select(Function(c) (Column:=c.ColumnName, Text:=row.GetColumnError(c))).Append((Column:="*", Text:=row.RowError))
+                For Each cell In cells.Where(Function(c) c.Text.Length > 0)
+                    lines.AddRange(cell.Text.Split(CChar(vbLf)).Select(Function(m) String.Join(vbTab, table.TableName, table.Rows.IndexOf(row) + 1, cell.Column, m)))
                 Next
             Next
         Next
