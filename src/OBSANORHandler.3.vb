@@ -162,9 +162,10 @@ Partial Public Class OBSANORHandler
             If result Then
                 Check = WebRequest.Create(uriResult)
                 Check.Method = "HEAD"
-                conn = DirectCast(Check.GetResponse(), HttpWebResponse) 'Get Response for the request
-                result = (conn.StatusCode = HttpStatusCode.OK)
-                conn.Close()
+                Using response As WebResponse = Check.GetResponse() 'Get Response for the request
+                    conn = DirectCast(response, HttpWebResponse)
+                    result = (conn.StatusCode = HttpStatusCode.OK)
+                End Using
             End If
         Catch ex As Exception
             result = False

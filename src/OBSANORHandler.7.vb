@@ -29,17 +29,18 @@ Partial Public Class OBSANORHandler
 
 #Region "Add Files"
     Public Overrides Sub Grid_ClickCellButton(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
-        Dim ofd As New System.Windows.Forms.OpenFileDialog
-        ofd.Title = "Select File"
-        ofd.Filter = "All Files (*.*)|*.*|PDF Files (*.pdf)|*.pdf|Image Files (*.jpg; *jpeg; *.bmp; *.png; *.gif)|*.jpg; *.jpeg; *.bmp; *.png; *.gif"
-        ' Cancelling leaves the cell and its file fields unchanged.
-        If ofd.ShowDialog() = System.Windows.Forms.DialogResult.Cancel Then
-            Exit Sub
-        End If
-        ' Only the file name is shown in the cell. The full path goes on so the file can be
-        ' checked and its path stored.
-        e.Cell.Value = IO.Path.GetFileName(ofd.FileName)
-        PopulatedFileFields(e, ofd.FileName)
+        Using ofd As New System.Windows.Forms.OpenFileDialog
+            ofd.Title = "Select File"
+            ofd.Filter = "All Files (*.*)|*.*|PDF Files (*.pdf)|*.pdf|Image Files (*.jpg; *jpeg; *.bmp; *.png; *.gif)|*.jpg; *.jpeg; *.bmp; *.png; *.gif"
+            ' Cancelling leaves the cell and its file fields unchanged.
+            If ofd.ShowDialog() = System.Windows.Forms.DialogResult.Cancel Then
+                Exit Sub
+            End If
+            ' Only the file name is shown in the cell. The full path goes on so the file can be
+            ' checked and its path stored.
+            e.Cell.Value = IO.Path.GetFileName(ofd.FileName)
+            PopulatedFileFields(e, ofd.FileName)
+        End Using
     End Sub
 
     Public Sub PopulatedFileFields(ByVal e As Object, ByVal filename As String)
@@ -219,7 +220,8 @@ Partial Public Class OBSANORHandler
 
     ''' <summary>
     ''' As a side effect, the target row gets its sample key: sample_id when that column exists,
-    ''' otherwise sys_sample_code from geo_sample_code.
+    ''' otherwise sys_sample_code from geo_sample_code. The returned value is liquid_limit, or an
+    ''' empty string when liquid_limit is null.
     ''' </summary>
     Public Function GetLiquidLimit(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String
         If targetRow.Table.Columns.Contains("sample_id") Then
@@ -227,7 +229,7 @@ Partial Public Class OBSANORHandler
         ElseIf targetRow.Table.Columns.Contains("sys_sample_code") Then
             targetRow("sys_sample_code") = eddRow("geo_sample_code")
         End If
-        Return eddRow.Item("liquid_limit")
+        Return eddRow.Item("liquid_limit").ToString
     End Function
 
 
@@ -459,6 +461,8 @@ Partial Public Class OBSANORHandler
     End Function
 
     Public Function Populate_lnapl_analyte_detail(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String
+        ' With no CAS number, no analyte is added and an empty string is returned.
+        If eddRow.IsNull("lnapl_cas_rn") Then Return String.Empty
         ' The value array must match the column count and order of rt_analyte_detail: CAS number
         ' first, then three empty columns, then "R".
         targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(New Object() {eddRow("lnapl_cas_rn"), _
@@ -471,6 +475,7 @@ Partial Public Class OBSANORHandler
     End Function
 
     Public Function Populate_dnapl_analyte_detail(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String
+        If eddRow.IsNull("dnapl_cas_rn") Then Return String.Empty
         targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(New Object() {eddRow("dnapl_cas_rn"), _
                                                                                   DBNull.Value, _
                                                                                   DBNull.Value, _

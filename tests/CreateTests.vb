@@ -49,12 +49,12 @@ Public Class CreateTests
     <Fact>
     Public Sub ValueMappings()
         Dim host = Open(True)
-        Check(host, "GeoSample_v1|sys_loc_code;geo_sample_code;liquid_limit|L1;S1;42",
+        Check(host, "GeoSample_v1|sys_loc_code;geo_sample_code;liquid_limit|L1;S1;42|L1;S1;",
               "Equipment_v1|sys_loc_code;SIZE;remark|L1;2 in;spare|L1;4 in;",
               "TestResults_v1|sys_sample_code;result_value|S1;12.5|S1;ND",
-              "WaterLevel_v1|sys_loc_code;lnapl_cas_rn|L1;8006-61-9")
-        Dim atterberg = host.CallFunction("GeoSample_v1", "GetLiquidLimit", "dt_atterberg").Single()
-        Assert.Equal({"42", "1"}, {atterberg.Result, atterberg.Target("sample_id").ToString()})
+              "WaterLevel_v1|sys_loc_code;lnapl_cas_rn|L1;8006-61-9|L1;")
+        Dim atterberg = host.CallFunction("GeoSample_v1", "GetLiquidLimit", "dt_atterberg")
+        Assert.Equal({"42|1", "|1"}, atterberg.Select(Function(r) r.Result.ToString() & "|" & r.Target("sample_id").ToString()))
         Dim bySampleCode As New DataTable()
         bySampleCode.Columns.Add("sys_sample_code")
         Dim target As DataRow = bySampleCode.NewRow()
@@ -72,8 +72,8 @@ Public Class CreateTests
         Dim values = host.CallFunction("TestResults_v1", "GetResultValue", "dt_result")
         Assert.Equal({"12.5|12.5", "ND|"}, values.Select(Function(r) r.Result.ToString() & "|" & r.Target("result_numeric").ToString()))
 
-        Dim lnapl = host.CallFunction("WaterLevel_v1", "Populate_lnapl_analyte_detail", "dt_result").Single()
-        Assert.Equal("8006-61-9", lnapl.Result)
-        Assert.Equal({"8006-61-9", "", "", "", "R"}, lnapl.Target.Table.DataSet.Tables("rt_analyte_detail").Rows.Cast(Of DataRow).Single().ItemArray.Select(Function(v) v.ToString()))
+        Dim lnapl = host.CallFunction("WaterLevel_v1", "Populate_lnapl_analyte_detail", "dt_result")
+        Assert.Equal({"8006-61-9", ""}, lnapl.Select(Function(r) r.Result))
+        Assert.Equal({"8006-61-9", "", "", "", "R"}, lnapl(0).Target.Table.DataSet.Tables("rt_analyte_detail").Rows.Cast(Of DataRow).Single().ItemArray.Select(Function(v) v.ToString()))
     End Sub
 End Class
