@@ -44,44 +44,44 @@ Partial Public Class OBSANORHandler
     End Sub
 
     Public Sub PopulatedFileFields(ByVal e As Object, ByVal filename As String)
-        Dim row As Object = e.cell.row.cells
+        Dim cells As Object = e.cell.row.cells
         ' For a path that does not exist, the file fields are cleared and the type and date steps
         ' are skipped.
         If Not File.Exists(filename) Then
-            row.Item("file_type").value = DBNull.Value
-            row.Item("file_date").value = DBNull.Value
-            row.Item("content").value = DBNull.Value
-            row = Nothing
+            cells.Item("file_type").value = DBNull.Value
+            cells.Item("file_date").value = DBNull.Value
+            cells.Item("content").value = DBNull.Value
+            cells = Nothing
             Exit Sub
         End If
 
         Dim fileTypeColumn As EddColumn = CType(Files.Columns("file_type"), EarthSoft.EDP.EddColumn)
         If fileTypeColumn.Lookup Is Nothing Then
-            row.Item("file_type").value = IO.Path.GetExtension(filename)
+            cells.Item("file_type").value = IO.Path.GetExtension(filename)
         Else
             ' GetExtension keeps the leading dot, so the lookup is searched with values like
             ' ".pdf". When nothing is found, the raw extension is stored.
             Dim fileTypeRows As System.Data.DataRowView() = fileTypeColumn.Lookup.FindRows(IO.Path.GetExtension(filename))
             If fileTypeRows.Length > 0 Then
-                row.Item("file_type").value = fileTypeRows(0)("file_type")
+                cells.Item("file_type").value = fileTypeRows(0)("file_type")
             Else
-                row.Item("file_type").value = IO.Path.GetExtension(filename)
+                cells.Item("file_type").value = IO.Path.GetExtension(filename)
             End If
         End If
 
         ' This is the creation time in local time, not the last-write time.
-        row.Item("file_date").value = IO.File.GetCreationTime(filename)
+        cells.Item("file_date").value = IO.File.GetCreationTime(filename)
 
         Try
-            Dim unic As New System.Text.UnicodeEncoding
+            Dim encoding As New System.Text.UnicodeEncoding
             ' The content cell does not hold the file bytes. It holds Base64 of the UTF-16 text
             ' "edp.file::" plus the full path. For example, "edp.file::C:\a.pdf" is 18 characters,
             ' which is 36 bytes and 48 Base64 characters.
-            row.item("content").value = Convert.ToBase64String((unic).GetBytes("edp.file::" & filename))
+            cells.item("content").value = Convert.ToBase64String(encoding.GetBytes("edp.file::" & filename))
 
         Catch ex As Exception
         End Try
-        row = Nothing
+        cells = Nothing
     End Sub
 #End Region
 
@@ -449,15 +449,15 @@ Partial Public Class OBSANORHandler
     End Function
 
     Public Function GetResultValue(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String
-        Dim strL_resultvalue As String = eddRow("result_value").ToString()
-        Dim dblR_resultvalue As Double
+        Dim resultValue As String = eddRow("result_value").ToString()
+        Dim numericValue As Double
         ' result_numeric is set only when the text parses as a number in the current culture. For
         ' example, "12.5" gives 12.5, while "ND" leaves result_numeric as it was. The original
         ' text is always returned.
-        If Not strL_resultvalue = String.Empty AndAlso Double.TryParse(strL_resultvalue, dblR_resultvalue) Then
-            targetRow("result_numeric") = dblR_resultvalue
+        If Not resultValue = String.Empty AndAlso Double.TryParse(resultValue, numericValue) Then
+            targetRow("result_numeric") = numericValue
         End If
-        Return strL_resultvalue
+        Return resultValue
     End Function
 
     Public Function Populate_lnapl_analyte_detail(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String

@@ -142,27 +142,27 @@ Partial Public Class OBSANORHandler
     End Sub
 
     Friend Sub ERR_InvalidExternalUrl(ByVal e As DataColumnChangeEventArgs)
-        Dim isl_url As String
+        Dim url As String
         Dim uriResult As Uri = Nothing
         Dim result As Boolean = False
 
         Dim conn As HttpWebResponse
-        Dim Check As WebRequest
+        Dim request As WebRequest
 
         If e.Row.IsNull("external_url") Then
             RemoveError(e.Row, e.Column, EddErrors.InvalidExternalUrl)
             Exit Sub
         End If
 
-        isl_url = e.Row("external_url").ToString()
-        If isl_url.ToLower().StartsWith("proxy.") Then isl_url = isl_url.Substring(6)
+        url = e.Row("external_url").ToString()
+        If url.ToLower().StartsWith("proxy.") Then url = url.Substring(6)
 
         Try
-            result = Uri.TryCreate(isl_url, UriKind.Absolute, uriResult)
+            result = Uri.TryCreate(url, UriKind.Absolute, uriResult)
             If result Then
-                Check = WebRequest.Create(uriResult)
-                Check.Method = "HEAD"
-                Using response As WebResponse = Check.GetResponse() 'Get Response for the request
+                request = WebRequest.Create(uriResult)
+                request.Method = "HEAD"
+                Using response As WebResponse = request.GetResponse() 'Get Response for the request
                     conn = DirectCast(response, HttpWebResponse)
                     result = (conn.StatusCode = HttpStatusCode.OK)
                 End Using

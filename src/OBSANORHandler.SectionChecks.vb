@@ -250,12 +250,12 @@ Partial Public Class OBSANORHandler
                     'Round to max length allowed
                     Dim len As Integer = CType(e.Row.Table.Columns("water_level_elev"), EddColumn).DefinedLength
                     ' The elevation is the reference elevation minus the depth to water.
-                    Dim iElev As Double = reference_elevation - water_level_depth
+                    Dim elevation As Double = reference_elevation - water_level_depth
                     ' Rounds to the column's defined length minus the digits before the decimal
                     ' point. Example: 100.5 - 12.25 = 88.25; with a length of 6, "88" uses 2 and
                     ' leaves 4 decimals. A minus sign counts as one digit. Math.Round only accepts
                     ' 0 to 15 decimals, so the length must be at least the integer digit count.
-                    .Item("water_level_elev") = Math.Round(iElev, len - (Math.Truncate(iElev).ToString.Length))
+                    .Item("water_level_elev") = Math.Round(elevation, len - (Math.Truncate(elevation).ToString.Length))
                 Else
                     ' If either input is missing or not numeric, the stored elevation is cleared
                     ' rather than left stale.

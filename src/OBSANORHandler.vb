@@ -259,8 +259,8 @@ Partial Public Class OBSANORHandler
             ' The setting is compared in lower case, so only "true", "t", "yes" or "y" in any
             ' casing set disableERR18; any other value leaves it False. It is read only when the
             ' package has a connection.
-            Dim tmp As String = Config.getString("EQEDD.EQEDDHandler", "suppress.sys_loc_code.check", Nothing, Nothing, Efd.package.Connection).ToLower
-            If tmp = "true" OrElse tmp = "t" OrElse tmp = "yes" OrElse tmp = "y" Then
+            Dim setting As String = Config.getString("EQEDD.EQEDDHandler", "suppress.sys_loc_code.check", Nothing, Nothing, Efd.package.Connection).ToLower
+            If setting = "true" OrElse setting = "t" OrElse setting = "yes" OrElse setting = "y" Then
                 disableERR18 = True
             End If
         End If
