@@ -51,7 +51,6 @@ Partial Public Class OBSANORHandler
             cells.Item("file_type").value = DBNull.Value
             cells.Item("file_date").value = DBNull.Value
             cells.Item("content").value = DBNull.Value
-            cells = Nothing
             Exit Sub
         End If
 
@@ -81,7 +80,6 @@ Partial Public Class OBSANORHandler
 
         Catch ex As Exception
         End Try
-        cells = Nothing
     End Sub
 #End Region
 
@@ -443,9 +441,7 @@ Partial Public Class OBSANORHandler
         End If
 
         If eddRow.IsNull("remark") Then Return String.Empty
-        Dim remark As String = eddRow("remark")
-
-        Return remark
+        Return eddRow("remark")
     End Function
 
     Public Function GetResultValue(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String

@@ -146,7 +146,6 @@ Partial Public Class OBSANORHandler
         Dim uriResult As Uri = Nothing
         Dim result As Boolean = False
 
-        Dim conn As HttpWebResponse
         Dim request As WebRequest
 
         If e.Row.IsNull("external_url") Then
@@ -163,8 +162,7 @@ Partial Public Class OBSANORHandler
                 request = WebRequest.Create(uriResult)
                 request.Method = "HEAD"
                 Using response As WebResponse = request.GetResponse() 'Get Response for the request
-                    conn = DirectCast(response, HttpWebResponse)
-                    result = (conn.StatusCode = HttpStatusCode.OK)
+                    result = (DirectCast(response, HttpWebResponse).StatusCode = HttpStatusCode.OK)
                 End Using
             End If
         Catch ex As Exception

@@ -226,7 +226,7 @@ Partial Public Class OBSANORHandler
         With e.Row
             ' Flagged only when the qualifier is in the list and reportable_result is "YES", in
             ' any case.
-            If (Not (.Item("lab_qualifiers") Is DBNull.Value) AndAlso CBool((QualString.IndexOf("|" & .Item("lab_qualifiers").ToUpper & "|") >= 0))) AndAlso _
+            If (Not (.Item("lab_qualifiers") Is DBNull.Value) AndAlso QualString.IndexOf("|" & .Item("lab_qualifiers").ToUpper & "|") >= 0) AndAlso _
                     (Not .Item("reportable_result") Is DBNull.Value AndAlso .Item("reportable_result").ToUpper = "YES") Then
                 AddError(e.Row, e.Row.Table.Columns("reportable_result"), EddErrors.ERR02)
             Else
@@ -330,7 +330,7 @@ Partial Public Class OBSANORHandler
                 If Efd.package.Connection Is Nothing Then
                     AddError(e.Row, e.Column, EddErrors.ERR07)
                 Else
-                    If CType(Efd.package, DataSet).Tables("rt_company").Select(String.Format("company_code='{0}' and company_type <> 'LAB'", val.Replace("'", "''"))).Length > 0 Then
+                    If Efd.package.Tables("rt_company").Select(String.Format("company_code='{0}' and company_type <> 'LAB'", val.Replace("'", "''"))).Length > 0 Then
                         RemoveError(e.Row, e.Column, EddErrors.ERR07)
                     Else
                         If Efd.package.Connection.ExecuteScalar(String.Format("select company_code from rt_company where company_code='{0}' and company_type<>'LAB'", val.Replace("'", "''"))) Is Nothing Then
@@ -395,7 +395,7 @@ Partial Public Class OBSANORHandler
                 DateTime.TryParse(.Item("sample_date").ToString, date_value) Then
                 ' Sample types are looked up in the package's rt_sample_type table. An unknown
                 ' type or class "LQ" skips the existence check.
-                lr = CType(Efd.package, DataSet).Tables("rt_sample_type").Select(String.Format("sample_type_code='{0}'", .Item("sample_type_code").ToString.Replace("'", "''")))
+                lr = Efd.package.Tables("rt_sample_type").Select(String.Format("sample_type_code='{0}'", .Item("sample_type_code").ToString.Replace("'", "''")))
                 'if the sample_type_code is unknown or is Laboratory QC, the sample does not need to exist
                 If lr.Length = 0 OrElse lr(0).Item("sample_type_class").ToString.ToUpper = "LQ" Then
                     RemoveError(e.Row, e.Row.Table.Columns("sys_sample_code"), EddErrors.ERR18)

@@ -42,9 +42,9 @@ Partial Public Class OBSANORHandler
     Public Sub New()
         MyBase.New()
 
-        _dbSamples.Columns.Add("sys_sample_code", "STRING".GetType)
+        _dbSamples.Columns.Add("sys_sample_code", GetType(String))
         _dbSamples.Columns.Add("sample_date", GetType(DateTime))
-        _dbSamples.Columns.Add("sys_loc_code", "STRING".GetType())
+        _dbSamples.Columns.Add("sys_loc_code", GetType(String))
 
         ' The key makes sys_sample_code unique, so adding a second row with the same code throws
         ' ConstraintException. It also lets rows be looked up with Rows.Find by sample code.
@@ -175,7 +175,7 @@ Partial Public Class OBSANORHandler
         FieldSample = CType(Efd.Tables("FieldSample_v1"), EddTable)
         Well = Efd.Tables("Well_v1")
         WaterLevel = Efd.Tables("WaterLevel_v1")
-        Files = CType(Efd, System.Data.DataSet).Tables("Files_v1")
+        Files = Efd.Tables("Files_v1")
 
         ' --------------------------- LabSample_v1 --------------------------
         ' (1 handler)
@@ -269,10 +269,9 @@ Partial Public Class OBSANORHandler
 
     Private Sub CheckLabSample_v1(ByVal sender As Object, ByVal e As Data.DataColumnChangeEventArgs)
         ' Add event logic for the changing of any cell in a column
-        Dim col As String = e.Column.ColumnName.ToLower
         ' Column names are lowercased first, so every Case label must be written in lower case or
         ' it will never match.
-        Select Case col
+        Select Case e.Column.ColumnName.ToLower
 
             ' ERR18 also runs on sample_date, sys_loc_code and sys_sample_code, so it is rechecked
             ' whichever of these fields is edited.
@@ -302,8 +301,7 @@ Partial Public Class OBSANORHandler
 
     Private Sub CheckFieldSample_v1(ByVal sender As Object, ByVal e As Data.DataColumnChangeEventArgs)
         ' Add event logic for the changing of any cell in a column
-        Dim col As String = e.Column.ColumnName.ToLower
-        Select Case col
+        Select Case e.Column.ColumnName.ToLower
 
             Case "parent_sample_code"
                 ERR21(e)
@@ -325,8 +323,7 @@ Partial Public Class OBSANORHandler
 
     Private Sub CheckFieldResults_v1(ByVal sender As Object, ByVal e As Data.DataColumnChangeEventArgs)
         ' Add event logic for the changing of any cell in a column
-        Dim col As String = e.Column.ColumnName.ToLower
-        Select Case col
+        Select Case e.Column.ColumnName.ToLower
 
             Case "sys_loc_code"
                 ERR19(e)
@@ -336,8 +333,7 @@ Partial Public Class OBSANORHandler
 
     Private Sub CheckWaterLevel_v1(ByVal sender As Object, ByVal e As Data.DataColumnChangeEventArgs)
         ' Add event logic for the changing of any cell in a column
-        Dim col As String = e.Column.ColumnName.ToLower
-        Select Case col
+        Select Case e.Column.ColumnName.ToLower
 
             ' ERR03 is rechecked when either of the two fields changes.
             Case "water_level_depth", "historical_reference_elev"
@@ -351,8 +347,7 @@ Partial Public Class OBSANORHandler
 
     Private Sub CheckTestResults_v1(ByVal sender As Object, ByVal e As Data.DataColumnChangeEventArgs)
         ' Add event logic for the changing of any cell in a column
-        Dim col As String = e.Column.ColumnName.ToLower
-        Select Case col
+        Select Case e.Column.ColumnName.ToLower
             ' Both sides of the ERR02 rule trigger the check, so editing either the flag or the
             ' qualifiers rechecks it.
             Case "reportable_result" : ERR02(e)
@@ -396,8 +391,7 @@ Partial Public Class OBSANORHandler
     ''' </summary>
     Private Sub CheckTestResultsQC_v1(ByVal sender As Object, ByVal e As Data.DataColumnChangeEventArgs)
         ' Add event logic for the changing of any cell in a column
-        Dim col As String = e.Column.ColumnName.ToLower
-        Select Case col
+        Select Case e.Column.ColumnName.ToLower
             Case "reportable_result" : ERR02(e)
             Case "lab_qualifiers" : ERR02(e)
             Case "interpreted_qualifiers"
