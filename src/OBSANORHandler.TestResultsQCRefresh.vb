@@ -21,22 +21,22 @@ Partial Public Class OBSANORHandler
         Select Case e.Cell.Column.Key.ToLower
 
             ' do when detect_flag updated
-            Case "detect_flag" ' Implied
+            Case "detect_flag"
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reporting_detection_limit"))
 
 
-            Case "lab_qualifiers" 'Implied
+            Case "lab_qualifiers"
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reportable_result"))
 
 
             ' Both result_value and result_type_code refresh detect_flag.
-            Case "result_value" 'Implied
+            Case "result_value"
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detect_flag"))
 
-            Case "result_type_code" 'Implied
+            Case "result_type_code"
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detect_flag"))
 
-            Case "analysis_location" 'Implied
+            Case "analysis_location"
 
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("lab_name_code"))
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("qc_level"))
